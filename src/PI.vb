@@ -14,7 +14,7 @@ Public Class PI
     ''' <summary>
     ''' Set once when the instance is created, from the AboutDescription text.
     ''' </summary>
-    Public Property EventViewerSource As String = AboutDescription
+    Public Property EventViewerSource As String = AboutDescription Implements IBSPI.ILogToEventViewer.EventViewerSource
     Public Property LogErrorToEventViewer As Action(Of Exception) Implements IBSPI.ILogToEventViewer.LogErrorToEventViewer
     Public Property LogInfoToEventViewer As Action(Of String) Implements IBSPI.ILogToEventViewer.LogInfoToEventViewer
     Public Property LogWarningToEventViewer As Action(Of String) Implements IBSPI.ILogToEventViewer.LogWarningToEventViewer
@@ -108,7 +108,7 @@ Public Class PI
     End Property
 
 
-    Public ReadOnly Property Logo As System.Drawing.Image Implements J2BasePI.iJ2BasePI.Logo
+    Public ReadOnly Property Logo As System.Drawing.Image Implements J2BasePI.iJ2BasePI.Logo, J2BasePI.iUserControl.Logo
         Get
             Return My.Resources.Resources.Tendered___Cards___Trust
         End Get

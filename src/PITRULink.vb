@@ -132,7 +132,7 @@ Public Class PITRULink
 
     Friend _Settings As clsTrustTRULinkPluginSettings = Nothing
 
-    Friend Sub RaiseSettingAction(ByRef e As J2BasePI.PluginSettingsEventArgs)
+    Friend Sub RaiseSettingAction(ByRef e As J2BasePI.PluginSettingsEventArgs) Implements iJ2BaseSettingsPI.RaiseSettingAction
         RaiseEvent SettingsAction(Me, e)
     End Sub
 
@@ -176,7 +176,7 @@ Public Class PITRULink
     ''' </summary>
     Public Sub EditSettings() Implements iJ2BasePI.EditSettings
         Dim oSettings As clsTrustTRULinkPluginSettings = Nothing
-        Dim oPSEA As New J2BasePI.PluginSettingsEventArgs With {.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.Read, .Plugin = Me, .SettingName = "General"}
+        Dim oPSEA As New J2BasePI.PluginSettingsEventArgs With {.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.GetSettingValue, .Plugin = Me, .SettingName = "General"}
         RaiseSettingAction(oPSEA)
         If oPSEA.SettingValue IsNot Nothing Then
             oSettings = clsTrustTRULinkPluginSettings.DeserializeFromXML(oPSEA.SettingValue)
@@ -186,7 +186,7 @@ Public Class PITRULink
             RaiseEvent PropertyGridSettings(oSettings, oPSEAH)
             If Not oPSEAH.Cancel Then
                 oPSEA.SettingValue = oSettings.SerializeToXML
-                oPSEA.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.Write
+                oPSEA.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.SaveSettingValue
                 RaiseSettingAction(oPSEA)
             End If
         End If
@@ -196,9 +196,9 @@ Public Class PITRULink
     ''' The settings are loaded once and cached. EditSettings writes to the host but does not
     ''' refresh this cache, so this instance keeps the values it first loaded.
     ''' </summary>
-    Friend Sub GetSettings()
+    Friend Sub GetSettings() Implements iJ2BaseSettingsPI.GetSettings
         If _Settings Is Nothing Then
-            Dim oPSEA As New J2BasePI.PluginSettingsEventArgs With {.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.Read, .Plugin = Me, .SettingName = "General"}
+            Dim oPSEA As New J2BasePI.PluginSettingsEventArgs With {.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.GetSettingValue, .Plugin = Me, .SettingName = "General"}
             RaiseSettingAction(oPSEA)
             If oPSEA.SettingValue Is Nothing Then
                 Throw New Exception("Could not get Settigns for this Plugin!")

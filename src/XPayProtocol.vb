@@ -116,7 +116,7 @@ Public Class XPayProtocol
                             ' the Catch below, so the method returns False.
                             Dim nRead = objNetworkStream.Read(baData, nLen, baData.Length - nLen)
                             nLen += nRead
-                        Loop While XPayMessage.AllDataReceived(baData)
+                        Loop Until XPayMessage.AllDataReceived(baData)
                         ' Skip(4) drops the length prefix. Take(nLen) keeps only the bytes
                         ' actually read, because the rest of the buffer is unused zeros.
                         xdResponse = XDocument.Parse(Encoding.UTF8.GetString(baData.Take(nLen).Skip(4).ToArray))
@@ -231,7 +231,7 @@ Public Class XPayProtocol
 
                             Dim nRead = objNetworkStream.Read(baData, nLen, baData.Length - nLen)
                             nLen += nRead
-                        Loop While XPayMessage.AllDataReceived(baData)
+                        Loop Until XPayMessage.AllDataReceived(baData)
                         xdResponse = XDocument.Parse(Encoding.UTF8.GetString(baData.Take(nLen).Skip(4).ToArray))
                         XPayMessageList.Add(xdResponse)
                     Else

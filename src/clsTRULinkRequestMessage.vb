@@ -10,7 +10,7 @@ Imports Newtonsoft.Json
 ''' refid and txndate are fresh.
 ''' </summary>
 Public Class clsTRULinkRequestMessage
-    Public Delegate Sub delProgress(StatusType As IBSPI.CommonEnumsAndConstants.enumLogType, strMessage As String)
+    Public Delegate Sub delProgress(StatusType As CommonEnumsAndConstants.enumLogType, strMessage As String)
 
     Public Event Progress As delProgress
 

@@ -30,7 +30,7 @@ Imports Newtonsoft
       ' requested again on the next read.
       If _Settings Is Nothing Then
         Dim Args As New PluginSettingsEventArgs With {
-          .SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSetting,
+          .SettingAction = PluginSettingsEventArgs.enumSettingAction.GetSettingValue,
           .Plugin = Me.TenderedOption,
           .SettingName = "General"
         }
@@ -44,7 +44,7 @@ Imports Newtonsoft
   End Property
 
   Dim _oTenderedOption As ITenderedOption = Nothing
-  Public Property TenderedOption As ITenderedOption
+  Public Property TenderedOption As ITenderedOption Implements ITenderedOptionControl.TenderedOption
 
     Set(value As ITenderedOption)
       Me._oTenderedOption = value
@@ -56,7 +56,7 @@ Imports Newtonsoft
     End Get
   End Property
 
-  Public Property IsNew As Boolean = True
+  Public Property IsNew As Boolean = True Implements ITenderedOptionControl.IsNew
   Public ReadOnly Property HasValues As Boolean Implements ITenderedOptionControl.HasValues
     Get
       Return Me.TenderedAmount <> 0D
@@ -86,12 +86,12 @@ Imports Newtonsoft
   Public Property Description As String = "Acquiring" Implements ITenderedOptionControl.Description
   Public Property PaymentType As TenderedPaymentBreakdown.enumPaymentType = TenderedPaymentBreakdown.enumPaymentType.Other Implements ITenderedOptionControl.PaymentType
   Public Property EditableTenderedAmount As Boolean = False Implements ITenderedOptionControl.EditableTenderedAmount
-  Public Property CurrencyCode As String = "???"
-  Public Property CurrencySDSign As String = "?"
-  Public Property CurrencySign As String = "?"
+  Public Property CurrencyCode As String = "???" Implements ITenderedOptionControl.CurrencyCode
+  Public Property CurrencySDSign As String = "?" Implements ITenderedOptionControl.CurrencySDSign
+  Public Property CurrencySign As String = "?" Implements ITenderedOptionControl.CurrencySign
   Public Property ExchangeRate As Decimal = 1D Implements ITenderedOptionControl.ExchangeRate
   Private _Returns As Boolean = False
-  Public Property Returns As Boolean
+  Public Property Returns As Boolean Implements ITenderedOptionControl.Returns
     Get
       Return Me._Returns
     End Get
@@ -101,7 +101,7 @@ Imports Newtonsoft
     End Set
   End Property
   Private _ShortAmount As Decimal = 0D
-  Public Property ShortAmount As Decimal
+  Public Property ShortAmount As Decimal Implements ITenderedOptionControl.ShortAmount
     Get
       Return Me._ShortAmount
     End Get

@@ -42,7 +42,7 @@ Partial Public Class ucCardTenderedTRULink
             ' Nothing and the next read asks again.
             If _Settings Is Nothing Then
                 Dim oEvent As New J2BasePI.PluginSettingsEventArgs
-                oEvent.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.GetValue
+                oEvent.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.GetSettingValue
                 oEvent.Plugin = TenderedOption
                 oEvent.SettingName = "General"
                 ' TenderedOption must be a PITRULink, otherwise this cast throws.
