@@ -78,24 +78,24 @@ Public Class XPayTerminal
                 AskTill(CType(oClient.Client.RemoteEndPoint, IPEndPoint).Address, strText)
 
                 Dim lSuccess As Boolean
-                Dim strKey As String
+                Dim strSTAN, strApprovalCode As String
                 SyncLock _Approved
                     If strType = "PaymentReversal" Then
-                        strKey = $"{xeRequest.<OriginalTransaction>.@STAN}/{xeRequest.<OriginalTransaction>.@ApprovalCode}"
-                        lSuccess = _Approved.Remove(strKey)
+                        lSuccess = _Approved.Remove($"{xeRequest.<OriginalTransaction>.@STAN}/{xeRequest.<OriginalTransaction>.@ApprovalCode}")
                     Else
                         lSuccess = Decimal.Parse(strAmount, CultureInfo.InvariantCulture) <= Limit
                     End If
                     _STAN += 1
-                    strKey = $"{_STAN}/{_Random.Next(100000, 1000000)}"
-                    If lSuccess AndAlso strType <> "PaymentReversal" Then _Approved.Add(strKey)
+                    strSTAN = _STAN.ToString
+                    strApprovalCode = _Random.Next(100000, 1000000).ToString
+                    If lSuccess AndAlso strType <> "PaymentReversal" Then _Approved.Add($"{strSTAN}/{strApprovalCode}")
                 End SyncLock
                 Dim xeResponse = <CardServiceResponse RequestType=<%= strType %> OverallResult=<%= If(lSuccess, "Success", "Failure") %>>
-                                     <Terminal STAN=<%= strKey.Split("/"c)(0) %>/>
+                                     <Terminal STAN=<%= strSTAN %>/>
                                  </CardServiceResponse>
                 If lSuccess AndAlso strType <> "PaymentReversal" Then
                     xeResponse.Add(<Tender><TotalAmount><%= strAmount %></TotalAmount>
-                                       <Authorisation ApprovalCode=<%= strKey.Split("/"c)(1) %> TimeStamp=<%= Now.ToString("yyyy-MM-ddTHH:mm:ss.fffffff", CultureInfo.InvariantCulture) %>/>
+                                       <Authorisation ApprovalCode=<%= strApprovalCode %> TimeStamp=<%= Now.ToString("yyyy-MM-ddTHH:mm:ss.fffffff", CultureInfo.InvariantCulture) %>/>
                                    </Tender>)
                 End If
                 Console.WriteLine($"main -> {xeResponse}")

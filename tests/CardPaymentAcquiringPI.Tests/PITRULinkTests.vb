@@ -85,7 +85,6 @@ Public Class PITRULinkTests
         Using oTill As New TillUnderTest("PITRULink", Settings())
             Dim oControl = Show(oTill, 20D)
             oTill.Click("btnGetAuthorisation", Status.Approved, Status.Failed)
-            oTill.Tender.Status = Status.Idle
             Dim strTrace = Traced(Sub() oTill.Click("btnGetReversal", Status.Approved, Status.Failed))
             Assert.Contains("Endpoint: http://127.0.0.1:25080/trulink/refund", strTrace)
             Assert.Contains("""linked"": ""n""", strTrace)
@@ -102,7 +101,6 @@ Public Class PITRULinkTests
             Dim strTrace = Traced(Sub() oTill.Click("btnGetAuthorisation", Status.Approved, Status.Failed))
             Assert.Contains("/trulink/refund", strTrace)
             Assert.Equal(15D, oControl.TenderedAmount)
-            oTill.Tender.Status = Status.Idle
             strTrace = Traced(Sub() oTill.Click("btnGetReversal", Status.Approved, Status.Failed))
             Assert.Contains("/trulink/sale", strTrace)
             Assert.Equal(0D, oControl.TenderedAmount)

@@ -57,11 +57,11 @@ Public Class TillUnderTest
         Return CType(Tender.Controls.Find(strName, True).Single, T)
     End Function
 
-    ''' <summary>Clicks the button and pumps the window until the status is one of those given.</summary>
+    ''' <summary>Clicks the button and pumps the window until it shows one of the statuses given.</summary>
     Public Sub Click(strButton As String, ParamArray untilStatus() As ucTenderedGetAuthorisation.enumAuthorisationStatus)
+        Dim iSeen = StatusTexts.Count
         Find(Of Button)(strButton).PerformClick()
-        Threading.Thread.Sleep(100)
-        WaitFor(Function() untilStatus.Contains(Tender.Status))
+        WaitFor(Function() StatusTexts.Skip(iSeen).Any(Function(strText) untilStatus.Any(Function(u) strText.Split(":"c)(0) = u.ToString)))
     End Sub
 
     ''' <summary>
