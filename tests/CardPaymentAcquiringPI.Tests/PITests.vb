@@ -42,7 +42,7 @@ Public Class PITests
     <Fact>
     Public Sub SettingsFromTheHostGiveSortOrderEnabledAndCashback()
         Using oTill As New TillUnderTest("PI", Settings(lCashback:=False, iSortOrder:=7, lEnabled:=False))
-            Dim oControl = oTill.ShowTender(New PI, 0D, False)
+            oTill.ShowTender(New PI, 0D, False)
             Assert.Equal(7, CType(oTill.Plugin, J2BasePI.iJ2BasePI).SortOrder)
             Assert.False(oTill.Plugin.Enabled)
             Assert.False(oTill.Find(Of TextBox)("txtCashback").Visible)
@@ -128,7 +128,7 @@ Public Class PITests
         Terminal.AskMenu = True
         Try
             Using oTill As New TillUnderTest("PI", Settings())
-                Dim oControl = oTill.ShowTender(New PI, 0D, False)
+                oTill.ShowTender(New PI, 0D, False)
                 oTill.Find(Of TextBox)("txtTenderedAmount").Text = "30.00"
                 oTill.Find(Of Button)("btnGetAuthorisation").PerformClick()
                 oTill.WaitFor(Function() oTill.Tender.Status = Status.Approved, "Savings")
