@@ -116,11 +116,13 @@ Public Class XPayProtocol
                             ' the Catch below, so the method returns False.
                             Dim nRead = objNetworkStream.Read(baData, nLen, baData.Length - nLen)
                             nLen += nRead
-                        Loop Until XPayMessage.AllDataReceived(baData)
+                        Loop Until XPayMessage.AllDataReceived(baData.Take(nLen).ToArray)
                         ' Skip(4) drops the length prefix. Take(nLen) keeps only the bytes
                         ' actually read, because the rest of the buffer is unused zeros.
                         xdResponse = XDocument.Parse(Encoding.UTF8.GetString(baData.Take(nLen).Skip(4).ToArray))
-                        XPayMessageList.Add(xdResponse)
+                        SyncLock XPayMessageList
+                            XPayMessageList.Add(xdResponse)
+                        End SyncLock
                     Else
                         Throw New Exception("Cannot read from Network Stream!")
                     End If
@@ -130,7 +132,6 @@ Public Class XPayProtocol
                     objNetworkStream.Close()
                     oClient.Close()
 
-                    xdResponse = XPayMessageList.Last
                     ' Any OverallResult other than Success becomes the exception message. It is
                     ' reported through Progress and the method returns False.
                     If Not (xdResponse.Root.@OverallResult.Equals("Success", StringComparison.InvariantCultureIgnoreCase)) Then
@@ -148,7 +149,9 @@ Public Class XPayProtocol
             ' prompt and response is logged in order, separated by a blank line.
             StopAuxChannel()
             Dim strMsg As String = String.Concat(Environment.NewLine, Environment.NewLine)
-            Log(String.Join(strMsg, (From xDoc In XPayMessageList Select strXml = xDoc.ToString).ToArray))
+            SyncLock XPayMessageList
+                Log(String.Join(strMsg, (From xDoc In XPayMessageList Select strXml = xDoc.ToString).ToArray))
+            End SyncLock
         End Try
 
         Return Not lError
@@ -231,9 +234,11 @@ Public Class XPayProtocol
 
                             Dim nRead = objNetworkStream.Read(baData, nLen, baData.Length - nLen)
                             nLen += nRead
-                        Loop Until XPayMessage.AllDataReceived(baData)
+                        Loop Until XPayMessage.AllDataReceived(baData.Take(nLen).ToArray)
                         xdResponse = XDocument.Parse(Encoding.UTF8.GetString(baData.Take(nLen).Skip(4).ToArray))
-                        XPayMessageList.Add(xdResponse)
+                        SyncLock XPayMessageList
+                            XPayMessageList.Add(xdResponse)
+                        End SyncLock
                     Else
                         Throw New Exception("Cannot read from Network Stream!")
                     End If
@@ -241,7 +246,6 @@ Public Class XPayProtocol
                     objNetworkStream.Close()
                     oClient.Close()
 
-                    xdResponse = XPayMessageList.Last
                     If Not (xdResponse.Root.@OverallResult.Equals("Success", StringComparison.InvariantCultureIgnoreCase)) Then
                         Throw New Exception(xdResponse.Root.@OverallResult)
                     End If
@@ -254,7 +258,9 @@ Public Class XPayProtocol
         Finally
             StopAuxChannel()
             Dim strMsg As String = String.Concat(Environment.NewLine, Environment.NewLine)
-            Log(String.Join(strMsg, (From xDoc In XPayMessageList Select strXml = xDoc.ToString).ToArray))
+            SyncLock XPayMessageList
+                Log(String.Join(strMsg, (From xDoc In XPayMessageList Select strXml = xDoc.ToString).ToArray))
+            End SyncLock
 
         End Try
 
@@ -321,7 +327,9 @@ Public Class XPayProtocol
                 Dim xdMsg = XDocument.Parse(Encoding.UTF8.GetString(_baDataReceived.Skip(4).ToArray))
                 ' The accumulator is reset only after a complete frame has been parsed.
                 _baDataReceived = {}
-                XPayMessageList.Add(xdMsg)
+                SyncLock XPayMessageList
+                    XPayMessageList.Add(xdMsg)
+                End SyncLock
 
                 Dim strRequestType As String = xdMsg.Root.@RequestType.ToUpperInvariant
                 Select Case strRequestType
@@ -342,13 +350,17 @@ Public Class XPayProtocol
                         xdResponse.Root.@RequestType = "Output"
                         xdResponse.Root.Elements("Output").Single.@OutResult = "Success"
 
-                        XPayMessageList.Add(xdResponse)
+                        SyncLock XPayMessageList
+                            XPayMessageList.Add(xdResponse)
+                        End SyncLock
                         SendDeviceResponse(args, xdResponse)
 
                     Case "Input".ToUpperInvariant
                         ' Get Input 
                         Dim xdResponse As XDocument = ParseInput(xdMsg.Root)
-                        XPayMessageList.Add(xdResponse)
+                        SyncLock XPayMessageList
+                            XPayMessageList.Add(xdResponse)
+                        End SyncLock
                         SendDeviceResponse(args, xdResponse)
 
                     Case Else

@@ -192,21 +192,23 @@ Public Class clsTRULinkRequestMessage
             Trace.WriteLine("Creating Request ...", K_TRULink_TracerName)
             Trace.WriteLine($"Endpoint: {sEndPoint}", K_TRULink_TracerName)
 
-            Dim oClient As New HttpClient()
-            Dim oContent As New StringContent(sJson)
-            oContent.Headers.ContentType = New Headers.MediaTypeHeaderValue("application/json")
-            oContent.Headers.Add("token", sTokenHash)
-            Dim oRequest As New HttpRequestMessage(New HttpMethod("POST"), oUri) With {.Content = oContent}
-            Dim oResponse As HttpResponseMessage = Await oClient.SendAsync(oRequest)
+            Using oClient As New HttpClient()
+                Dim oContent As New StringContent(sJson)
+                oContent.Headers.ContentType = New Headers.MediaTypeHeaderValue("application/json")
+                oContent.Headers.Add("token", sTokenHash)
+                Using oRequest As New HttpRequestMessage(New HttpMethod("POST"), oUri) With {.Content = oContent},
+                      oResponse As HttpResponseMessage = Await oClient.SendAsync(oRequest)
 
-            Dim sContent As String = Await oResponse.Content.ReadAsStringAsync
-            Dim OK As Boolean = oResponse.IsSuccessStatusCode
+                    Dim sContent As String = Await oResponse.Content.ReadAsStringAsync
+                    Dim OK As Boolean = oResponse.IsSuccessStatusCode
 
-            Trace.WriteLine($"{oResponse.ReasonPhrase}{Environment.NewLine}Request:{Environment.NewLine}{oResponse.RequestMessage.ToString}{Environment.NewLine}{Environment.NewLine}Response:{Environment.NewLine}{oResponse.ToString.ToString}{Environment.NewLine}{Environment.NewLine}Content: {Environment.NewLine}{sContent}", K_TRULink_TracerName)
+                    Trace.WriteLine($"{oResponse.ReasonPhrase}{Environment.NewLine}Request:{Environment.NewLine}{oResponse.RequestMessage.ToString}{Environment.NewLine}{Environment.NewLine}Response:{Environment.NewLine}{oResponse.ToString.ToString}{Environment.NewLine}{Environment.NewLine}Content: {Environment.NewLine}{sContent}", K_TRULink_TracerName)
 
-            ' A reply that is not a flat JSON object of values throws here, is caught below, and
-            ' leaves Response unchanged.
-            Response = JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(sContent)
+                    ' A reply that is not a flat JSON object of values throws here, is caught below, and
+                    ' leaves Response unchanged. An empty body or a JSON null leaves it unchanged too.
+                    Response = If(JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(sContent), Response)
+                End Using
+            End Using
 
         Catch ex As Exception
             Trace.WriteLine($"{ex.GetFullErrorMessage(True)}", K_TRULink_TracerName)

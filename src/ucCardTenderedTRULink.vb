@@ -246,6 +246,7 @@ Partial Public Class ucCardTenderedTRULink
                                                      ' In a return, a sale request undoes refunded value,
                                                      ' so its amount comes off the tendered total.
                                                      TenderedAmount -= _TRULinkRequestMessage.Amount
+                                                     txtTenderedAmount.Text = TenderedAmount
                                                  Else
                                                      TenderedAmount = _TRULinkRequestMessage.Amount
                                                  End If
@@ -277,9 +278,16 @@ Partial Public Class ucCardTenderedTRULink
                 End If
             End If
         Finally
-            ' On failure the Failed message stays visible for 3 seconds, then the status goes back
-            ' to Idle. This blocks the calling thread. After success the status stays Approved.
+            ' On failure the amounts are enabled again and the Failed message stays visible for 3
+            ' seconds, then the status goes back to Idle. This blocks the calling thread. After
+            ' success the status stays Approved.
             If GetAuthFailed Then
+                txtTenderedAmount.Invoke(Sub()
+                                             txtTenderedAmount.Enabled = True
+                                         End Sub)
+                txtCashback.Invoke(Sub()
+                                       txtCashback.Enabled = True
+                                   End Sub)
                 Thread.Sleep(3000)
                 MyBase.Status(Nothing) = enumAuthorisationStatus.Idle
             End If
@@ -364,6 +372,12 @@ Partial Public Class ucCardTenderedTRULink
             End If
         Finally
             If GetReversalFailed Then
+                txtTenderedAmount.Invoke(Sub()
+                                             txtTenderedAmount.Enabled = True
+                                         End Sub)
+                txtCashback.Invoke(Sub()
+                                       txtCashback.Enabled = True
+                                   End Sub)
                 Thread.Sleep(3000)
                 MyBase.Status(Nothing) = enumAuthorisationStatus.Idle
             End If

@@ -66,6 +66,7 @@ Public Class PITRULinkTests
             Assert.Contains("""errorMessage"":""Wrong token""", strTrace)
             oTill.WaitFor(Function() oTill.Tender.Status = Status.Idle)
             Assert.Equal(0D, oControl.TenderedAmount)
+            Assert.True(oTill.Find(Of Control)("txtTenderedAmount").Enabled)
         End Using
     End Sub
 
@@ -78,6 +79,29 @@ Public Class PITRULinkTests
             Assert.Contains("HttpRequestException", strTrace)
             oTill.WaitFor(Function() oTill.Tender.Status = Status.Idle)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub EmptyReplyOnAnErrorStatusIsDeclinedAndTraced()
+        Dim oListener As New Net.HttpListener
+        oListener.Prefixes.Add("http://127.0.0.1:25082/trulink/")
+        oListener.Start()
+        oListener.BeginGetContext(Sub(ar)
+                                      With oListener.EndGetContext(ar).Response
+                                          .StatusCode = 500
+                                          .Close()
+                                      End With
+                                  End Sub, Nothing)
+        Try
+            Using oTill As New TillUnderTest("PITRULink", Settings(strEndpoint:="http://127.0.0.1:25082/trulink"))
+                Show(oTill, 20D)
+                Dim strTrace = Traced(Sub() oTill.Click("btnGetAuthorisation", Status.Approved, Status.Failed))
+                Assert.Equal("Failed: Declined!", oTill.Find(Of Label)("lblStatus").Text)
+                Assert.Contains("Error=True", strTrace)
+            End Using
+        Finally
+            oListener.Close()
+        End Try
     End Sub
 
     <Fact>
@@ -104,6 +128,7 @@ Public Class PITRULinkTests
             strTrace = Traced(Sub() oTill.Click("btnGetReversal", Status.Approved, Status.Failed))
             Assert.Contains("/trulink/sale", strTrace)
             Assert.Equal(0D, oControl.TenderedAmount)
+            Assert.Equal(0D, CDec(oTill.Find(Of Control)("txtTenderedAmount").Text))
         End Using
     End Sub
 

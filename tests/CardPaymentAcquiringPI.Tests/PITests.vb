@@ -13,13 +13,13 @@ Public Class PITests
         Return oTerminal
     End Function
 
-    Private Shared Function Settings(Optional lCashback As Boolean = True, Optional iSortOrder As Integer = 1, Optional lEnabled As Boolean = True) As String
+    Private Shared Function Settings(Optional lCashback As Boolean = True, Optional iSortOrder As Integer = 1, Optional lEnabled As Boolean = True, Optional iMainPort As Integer = 25001) As String
         Return <clsTrustXPayPluginSettings>
                    <SortOrder><%= iSortOrder %></SortOrder>
                    <Enabled><%= lEnabled.ToString.ToLower %></Enabled>
                    <CashbackAvailable><%= lCashback.ToString.ToLower %></CashbackAvailable>
                    <CardServerNameOrIP>127.0.0.1</CardServerNameOrIP>
-                   <MainChannelPortNumber>25001</MainChannelPortNumber>
+                   <MainChannelPortNumber><%= iMainPort %></MainChannelPortNumber>
                    <AuxChannelPortNumber>25002</AuxChannelPortNumber>
                    <Timeout_T0>10</Timeout_T0>
                </clsTrustXPayPluginSettings>.ToString
@@ -119,6 +119,46 @@ Public Class PITests
             oTill.WaitFor(Function() oTill.Tender.Status = Status.Unknown)
             oTill.Click("btnGetReversal", Status.AuthorisationError)
             Assert.Contains("Card Payments: Trust error: Cannot locate last authorised transaction!", oTill.Log)
+            Assert.Equal(0D, oControl.TenderedAmount)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A terminal on the port given that answers each connection with the next response, its
+    ''' length first and the XML only a moment later, so the till reads the frame in two parts.
+    ''' </summary>
+    Private Shared Sub AnswerInTwoParts(iPort As Integer, ParamArray xeResponses() As XElement)
+        Dim oListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, iPort)
+        oListener.Start()
+        Call New Threading.Thread(Sub()
+                                      For Each xeResponse In xeResponses
+                                          Using oClient = oListener.AcceptTcpClient, oStream = oClient.GetStream
+                                              oStream.Read(New Byte(8192) {}, 0, 8193)
+                                              Dim baData = Text.Encoding.UTF8.GetBytes(xeResponse.ToString)
+                                              oStream.Write(BitConverter.GetBytes(CUInt(baData.Length)).Reverse.ToArray, 0, 4)
+                                              Threading.Thread.Sleep(500)
+                                              oStream.Write(baData, 0, baData.Length)
+                                              oStream.Read(New Byte(0) {}, 0, 1)
+                                          End Using
+                                      Next
+                                      oListener.Stop()
+                                  End Sub) With {.IsBackground = True}.Start()
+    End Sub
+
+    <Fact>
+    Public Sub ResponsesReadInTwoPartsApproveTheSaleAndTheReversal()
+        AnswerInTwoParts(25003,
+                         <CardServiceResponse RequestType="CardPayment" OverallResult="Success">
+                             <Terminal STAN="7"/>
+                             <Tender><Authorisation ApprovalCode="123456" TimeStamp="2026-12-15T10:00:00"/></Tender>
+                         </CardServiceResponse>,
+                         <CardServiceResponse RequestType="PaymentReversal" OverallResult="Success"><Terminal STAN="8"/></CardServiceResponse>)
+        Using oTill As New TillUnderTest("PI", Settings(iMainPort:=25003))
+            Dim oControl = Sale(oTill, "20.00", "0")
+            Assert.Equal(Status.Approved, oTill.Tender.Status)
+            oTill.Click("btnGetReversal", Status.Unknown, Status.Approved)
+            Assert.Contains("STAN=""7"" ApprovalCode=""123456""", oTill.LogText)
+            Assert.Equal(Status.Unknown, oTill.Tender.Status)
             Assert.Equal(0D, oControl.TenderedAmount)
         End Using
     End Sub
