@@ -15,7 +15,7 @@ Public Class XPayProtocol
 
     Public Property Settings As clsTrustXPayPluginSettings = Nothing
     Public Property TenderedAmount As Decimal = 0.0
-    Public Property CashbackAount As Decimal = 0.0
+    Public Property CashbackAmount As Decimal = 0.0
 
     Public ReadOnly XPayMessageList As New List(Of XDocument)
 
@@ -66,7 +66,7 @@ Public Class XPayProtocol
 
                     ' The request is added to the list before sending, so it is logged even if the
                     ' send fails.
-                    XPayMessageList.Add(XPayMessage.GetSaleRequest(TenderedAmount, CashbackAount, lReturns))
+                    XPayMessageList.Add(XPayMessage.GetSaleRequest(TenderedAmount, CashbackAmount, lReturns))
                     Dim xdRequest = XPayMessageList.Last
 
                     If objNetworkStream.CanWrite Then
@@ -194,7 +194,7 @@ Public Class XPayProtocol
                                                                                 Elements("Authorisation").Single.@ApprovalCode
                     If strApprovalCode.IsNullOrEmpty Then Throw New Exception("ApprovalCode Not found in the last authorised transaction!")
 
-                    XPayMessageList.Add(XPayMessage.GetReversalRequest(TenderedAmount, CashbackAount, strSTAN, strApprovalCode, lReturns))
+                    XPayMessageList.Add(XPayMessage.GetReversalRequest(TenderedAmount, CashbackAmount, strSTAN, strApprovalCode, lReturns))
                     Dim xdRequest = XPayMessageList.Last
 
                     If objNetworkStream.CanWrite Then

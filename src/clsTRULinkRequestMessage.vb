@@ -134,11 +134,11 @@ Public Class clsTRULinkRequestMessage
     End Property
 
     Private Function GetHash() As String
-        Dim oSHA355 = Security.Cryptography.SHA256.Create
+        Dim oSHA256 = Security.Cryptography.SHA256.Create
         ' The order is siteid:txndate:refid:password. The password goes into this hash only and is
         ' never a property of the serialised body.
         Dim sHashString As String = $"{SiteID}:{SiteSecurityTimeStampUTC}:{RefId}:{_Settings.SitePassword}"
-        Dim bHash As Byte() = oSHA355.ComputeHash(System.Text.Encoding.UTF8.GetBytes(sHashString))
+        Dim bHash As Byte() = oSHA256.ComputeHash(System.Text.Encoding.UTF8.GetBytes(sHashString))
         Return bHash.ToHexString(True)
     End Function
 

@@ -16,8 +16,8 @@ Imports Newtonsoft
     Get
       ' With DecimalPlaces = 2 this yields "#,##0.00". With zero or fewer places it yields
       ' "#,##0", so no decimal point is shown.
-      Dim sIntermediatery As Object = If(Me.DecimalPlaces <= 0, "", New Text.StringBuilder(".").Insert(1, "0", Me.DecimalPlaces))
-      Return String.Format("#,##0{0}", sIntermediatery)
+      Dim sDecimalPart As Object = If(Me.DecimalPlaces <= 0, "", New Text.StringBuilder(".").Insert(1, "0", Me.DecimalPlaces))
+      Return String.Format("#,##0{0}", sDecimalPart)
     End Get
   End Property
   <Bindable(True)> Public Property DecimalPlaces As Short = 2
@@ -213,7 +213,7 @@ Imports Newtonsoft
         If Not Decimal.TryParse(Me.txtCashback.Text, dblAmount) Then
           dblAmount = 0
         End If
-        .CashbackAount = dblAmount
+        .CashbackAmount = dblAmount
       End With
       bError = Not Me._XPayProtocol.GetAuthorisation(Me.Returns)
 #Region "Error Checking"
@@ -305,9 +305,9 @@ Imports Newtonsoft
         ' Here CDec throws on unparsable text instead of falling back to zero, and the general
         ' handler reports it.
         .TenderedAmount = CDec(Me.txtTenderedAmount.Text)
-        If Decimal.TryParse(Me.txtCashback.Text, .CashbackAount) Then
+        If Decimal.TryParse(Me.txtCashback.Text, .CashbackAmount) Then
         Else
-          .CashbackAount = 0D
+          .CashbackAmount = 0D
         End If
       End With
       bError = Not Me._XPayProtocol.GetReversal(Me.Returns)
