@@ -182,9 +182,9 @@ Public Class PITRULink
             oSettings = clsTrustTRULinkPluginSettings.DeserializeFromXML(oPSEA.SettingValue)
             ' Cancel starts as True, so nothing is saved unless a PropertyGridSettings handler
             ' sets it to False. With no handler, edits are discarded.
-            Dim oPSEAH As New System.ComponentModel.CancelEventArgs With {.Cancel = True}
-            RaiseEvent PropertyGridSettings(oSettings, oPSEAH)
-            If Not oPSEAH.Cancel Then
+            Dim oCancel As New System.ComponentModel.CancelEventArgs With {.Cancel = True}
+            RaiseEvent PropertyGridSettings(oSettings, oCancel)
+            If Not oCancel.Cancel Then
                 oPSEA.SettingValue = oSettings.SerializeToXML
                 oPSEA.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.SaveSettingValue
                 RaiseSettingAction(oPSEA)

@@ -194,7 +194,7 @@ Partial Public Class ucCardTenderedTRULink
         MyBase.OnGetReversal()
     End Sub
 
-    Private Sub _Protocol_Progress(StatusType As CommonEnumsAndConstants.enumLogType, strMessage As String) Handles _TRULinkRequestMessage.Progress
+    Private Sub _TRULinkRequestMessage_Progress(StatusType As CommonEnumsAndConstants.enumLogType, strMessage As String) Handles _TRULinkRequestMessage.Progress
         MyBase.Status(strMessage) = enumAuthorisationStatus.Processing
     End Sub
 
