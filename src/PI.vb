@@ -201,7 +201,7 @@ Public Class PI
     Public Function NewTenderedUserControl() As IBSPI.ITenderedOptionControl Implements IBSPI.ITenderedOption.NewTenderedUserControl
         Dim uc As New ucCardTendered
         ' Each call returns a new control linked back to this plug-in through its TenderedOption.
-        CType(uc, IBSPI.ITenderedOptionControl).TenderedOption = Me
+        uc.TenderedOption = Me
         Return uc
     End Function
 

@@ -52,7 +52,7 @@ Public Class PITRULink
 
     ReadOnly Property AboutCopyright As String Implements IIBSPI.AboutCopyright
         Get
-            Return $"© Contoso Limited"
+            Return "© Contoso Limited"
         End Get
     End Property
 

@@ -26,7 +26,7 @@ Public Class clsTRULinkRequestMessage
     <JsonProperty(PropertyName:="siteid")>
     Public ReadOnly Property SiteID As String
         Get
-            Return _Settings.SiteID.ToString.Trim
+            Return _Settings.SiteID.Trim
         End Get
     End Property
 
@@ -181,9 +181,9 @@ Public Class clsTRULinkRequestMessage
             InitTracer(K_TRULink_TracerName)
             Trace.WriteLine($"Starting '{mod_Caller_Info.GetCurrentMethodInfo().Item1}' ...", K_TRULink_TracerName)
 
-            Trace.WriteLine($"Generating body ...", K_TRULink_TracerName)
+            Trace.WriteLine("Generating body ...", K_TRULink_TracerName)
             Dim sJson As String = JsonConvert.SerializeObject(Me, Formatting.Indented, New JsonSerializerSettings() With {.DefaultValueHandling = DefaultValueHandling.Ignore})
-            Trace.WriteLine($"{sJson}", K_TRULink_TracerName)
+            Trace.WriteLine(sJson, K_TRULink_TracerName)
             Dim sTokenHash As String = GetHash()
 
             Dim sEndPoint As String = $"{_Settings.Endpoint.Trim.EnsureEndsWith("/")}{Type}".ToLower
@@ -200,9 +200,8 @@ Public Class clsTRULinkRequestMessage
                       oResponse As HttpResponseMessage = Await oClient.SendAsync(oRequest)
 
                     Dim sContent As String = Await oResponse.Content.ReadAsStringAsync
-                    Dim OK As Boolean = oResponse.IsSuccessStatusCode
 
-                    Trace.WriteLine($"{oResponse.ReasonPhrase}{Environment.NewLine}Request:{Environment.NewLine}{oResponse.RequestMessage.ToString}{Environment.NewLine}{Environment.NewLine}Response:{Environment.NewLine}{oResponse.ToString.ToString}{Environment.NewLine}{Environment.NewLine}Content: {Environment.NewLine}{sContent}", K_TRULink_TracerName)
+                    Trace.WriteLine($"{oResponse.ReasonPhrase}{Environment.NewLine}Request:{Environment.NewLine}{oResponse.RequestMessage.ToString}{Environment.NewLine}{Environment.NewLine}Response:{Environment.NewLine}{oResponse.ToString}{Environment.NewLine}{Environment.NewLine}Content: {Environment.NewLine}{sContent}", K_TRULink_TracerName)
 
                     ' A reply that is not a flat JSON object of values throws here, is caught below, and
                     ' leaves Response unchanged. An empty body or a JSON null leaves it unchanged too.
@@ -211,7 +210,7 @@ Public Class clsTRULinkRequestMessage
             End Using
 
         Catch ex As Exception
-            Trace.WriteLine($"{ex.GetFullErrorMessage(True)}", K_TRULink_TracerName)
+            Trace.WriteLine(ex.GetFullErrorMessage(True), K_TRULink_TracerName)
         End Try
 
         Trace.WriteLine($"Done '{mod_Caller_Info.GetCurrentMethodInfo().Item1}', Error={Not Approved}", K_TRULink_TracerName)

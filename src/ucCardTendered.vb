@@ -131,9 +131,9 @@ Imports Newtonsoft
     ' DecimalPlaces is read only here, so changing it after construction does not alter the
     ' input precision.
     Me.txtTenderedAmount.DecimalAccuracyCode = $"{Me.DecimalPlaces},{Me.DecimalPlaces}"
-    Me.txtTenderedAmount.Text = 0R
+    Me.txtTenderedAmount.Text = 0
     Me.txtCashback.DecimalAccuracyCode = $"{Me.DecimalPlaces},{Me.DecimalPlaces}"
-    Me.txtCashback.Text = 0R
+    Me.txtCashback.Text = 0
   End Sub
 
   Private Sub SetCashback()
