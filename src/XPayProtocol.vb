@@ -283,7 +283,7 @@ Public Class XPayProtocol
         ' Replaces any listener still held, so the aux port is not bound twice. The listener binds
         ' to loopback only.
         _AuxChannel = New AsynchronousSocketListener(AddressOf ProcessDeviceRequest, 1, K_BufferSize)
-        _AuxChannel.Start(Settings.AuxChannelPortNumber, New IPAddress(New Byte() {127, 0, 0, 1}))
+        _AuxChannel.Start(Settings.AuxChannelPortNumber, IPAddress.Loopback)
         ' Drops any partial frame left from a previous transaction.
         _baDataReceived = {}
     End Sub
