@@ -41,7 +41,7 @@ Public Class TRULinkServer
         Dim strReply = JsonConvert.SerializeObject(oReply)
         Console.WriteLine($"-> {strReply}")
         Dim baReply = Encoding.UTF8.GetBytes(strReply)
-        oContext.Response.StatusCode = If(oReply("resultcode") = "Error", 404, 200)
+        oContext.Response.StatusCode = If(oReply("resultcode") = "Error", HttpStatusCode.NotFound, HttpStatusCode.OK)
         oContext.Response.ContentType = "application/json"
         oContext.Response.OutputStream.Write(baReply, 0, baReply.Length)
         oContext.Response.Close()
